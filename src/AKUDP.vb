@@ -76,7 +76,7 @@ Public Class AKUDP
 
     Private Async Function ReceiveLoop(ByVal s As Socket) As Task
         Dim Buffer(65535) As Byte
-        Dim From As EndPoint = New IPEndPoint(If(s.AddressFamily = AddressFamily.InterNetworkV6, IPAddress.IPv6Any, IPAddress.Any), 0)
+        Dim From As EndPoint = s.LocalEndPoint
         Try
             Do
                 Dim r As SocketReceiveFromResult = Await s.ReceiveFromAsync(New ArraySegment(Of Byte)(Buffer), SocketFlags.None, From)
