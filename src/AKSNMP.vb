@@ -448,7 +448,7 @@ Public Class AKSNMP
                     s.SPorts = p1
                     s.UpdateFile = "*.REL"
                 ElseIf s.Description Like "*RAILPORT*" Then
-                    s.Model = "NORNERIO-DINRAIL-" & Family
+                    s.Model = "NORNERIO-RAILPORT-" & Family
                     s.ModelIcon = "RAILPORT"
                     s.DeviceIcon = "BOARD"
                     Dim p() As String = {"1002", "1003"}
@@ -492,6 +492,7 @@ Public Class AKSNMP
                     s.Version = Trim(Dx(4))
                 End If
                 s.AKProduct = True
+                s.UpdateFile = ""
 
                 If s.Description Like "*XT-MACRO-01*" Then
                     s.Model = "NORNERIO-COMPOINT-II-AS"
@@ -575,7 +576,6 @@ Public Class AKSNMP
                     s.SPorts = p1
                     s.UpdateFile = "*.MN1"
                 End If
-                s.UpdateFile = ""
 
             ElseIf s.Description Like "*HP ETHERNET*" Or s.Description Like "*KYOCERA*" Or s.Description Like "*BROTHER*" Then
                 s.AKProduct = False

@@ -99,7 +99,8 @@ Public Class AKSNMPTests
     <Theory>
     <InlineData("Nornerio-Stack-XXL/SXL custom", "NORNERIO-CUSTOMER-SXL", "Lab 2", "*.REL", Nothing)>
     <InlineData("Nornerio-Stack-XXL XT-Nano, A, B, R3, V4", "NORNERIO-CUSTOMER-XXL", "Lab 2", "*.REL", "R3")>
-    <InlineData("XT-Macro-03, A, B, R5, V6", "NORNERIO-COMPOINT-II-S", "Lab 2", "", "R5")>
+    <InlineData("Nornerio-Stack-XXL-XXR Railport, A, B, R1, V2", "NORNERIO-RAILPORT-XXR", "Lab 2", "*.REL", "R1")>
+    <InlineData("XT-Macro-03, A, B, R5, V6", "NORNERIO-COMPOINT-II-S", "Lab 2", "*.MV1", "R5")>
     <InlineData("Kyocera FS-1020", "PRINTER", "KYOCERA FS-1020", "", "")>
     <InlineData("Linux box", "UNKNOWN", "LINUX BOX", "", "")>
     Public Sub ModelDecode_FollowsItsBranches(ByVal Description As String, ByVal Model As String, ByVal Host As String, ByVal UpdateFile As String, ByVal Release As String)
