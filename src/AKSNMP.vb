@@ -616,7 +616,7 @@ Public Class AKSNMP
         Return Res
     End Function
 
-#Region "ALL Xports, Overrides and Interhits"
+#Region "Socket events"
     ''' <summary>
     ''' Replies are only delivered after async receive has started, which happens once the socket
     ''' reports it is connected.
